@@ -16,7 +16,7 @@ Public Class Module1Tests
         Assert.Contains("Serial#          : MY00000B12", lines)
         Dim frequency = CDbl(lines.Single(Function(l) l.StartsWith("Frequency -> ")).Substring(13))
         Assert.InRange(frequency, 990, 1010)
-        Dim points = lines.Skip(Array.IndexOf(lines, "Waveform Points:") + 1).Take(50).Select(Function(l) CDbl(l))
+        Dim points = lines.Skip(Array.IndexOf(lines, "Waveform Points:") + 1).Take(50).Select(Function(l) CDbl(l)).ToArray()
         Assert.Equal(50, points.Count())
         Assert.All(points, Sub(v) Assert.InRange(v, -2, 2))
         Assert.Equal(2, points.Max(), 0.01)
