@@ -66,7 +66,7 @@ Module Module1
 
             End With
             'read instrument's next error (if any)
-            ReadInstruemtError(driver)
+            ReadInstrumentError(driver)
 
         Catch ex As Exception
 
@@ -98,7 +98,7 @@ Module Module1
     ''' Query instrument error
     ''' </summary>
     ''' <param name="agDrvr"></param>
-    Public Sub ReadInstruemtError(ByVal agDrvr As IIviDriver)
+    Public Sub ReadInstrumentError(ByVal agDrvr As IIviDriver)
         ' Any nonzero start value makes the loop below run at least once. ErrorQuery then
         ' overwrites it.
         Dim errNum As Object = 999
